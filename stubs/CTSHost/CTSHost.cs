@@ -6,7 +6,6 @@
 using System;
 using System.Collections;
 using System.IO;
-using System.IO.Compression;
 using System.Linq;
 using System.Reflection;
 using System.Text;
@@ -74,19 +73,21 @@ namespace CTSHost
         {
             try
             {
-                using (FileStream file = File.OpenRead(path))
-                using (MemoryStream zip = new MemoryStream())
-                {
-                    using (ZipArchive archive = new ZipArchive(zip, ZipArchiveMode.Create))
-                    using (Stream entry = archive.CreateEntry(Path.GetFileName(path)).Open())
-                        file.CopyTo(entry);
-                    return zip.ToArray();
-                }
+                return FTPClient.CompressFile(path);
             }
             catch (Exception e) when (e is IOException || e is UnauthorizedAccessException)
             {
                 return null;
             }
+        }
+
+        // A client for the FTP server that the environment names: CTS_FTP_SERVER, CTS_FTP_PORT,
+        // CTS_FTP_USER, CTS_FTP_PASSWORD and CTS_FTP_UPLOADS_DIR, the server's folder for uploads.
+        public FTPClient GetFTPClient()
+        {
+            return new FTPClient(Environment.GetEnvironmentVariable("CTS_FTP_SERVER"), Environment.GetEnvironmentVariable("CTS_FTP_PORT"),
+                Environment.GetEnvironmentVariable("CTS_FTP_USER"), Environment.GetEnvironmentVariable("CTS_FTP_PASSWORD"),
+                Environment.GetEnvironmentVariable("CTS_FTP_UPLOADS_DIR"));
         }
     }
 

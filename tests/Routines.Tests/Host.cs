@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
@@ -28,10 +29,17 @@ public class HostRun
 
     public static HostRun Run(string program, params string[] args)
     {
+        return Run(new Dictionary<string, string>(), program, args);
+    }
+
+    public static HostRun Run(IDictionary<string, string> environment, string program, params string[] args)
+    {
         string exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program);
         ProcessStartInfo startInfo = new ProcessStartInfo("mono", string.Join(" ", new[] { exe }.Concat(args).Select(arg => "\"" + arg + "\"")));
         startInfo.UseShellExecute = false;
         startInfo.RedirectStandardOutput = true;
+        foreach (KeyValuePair<string, string> variable in environment)
+            startInfo.EnvironmentVariables[variable.Key] = variable.Value;
         using (Process process = Process.Start(startInfo))
         {
             HostRun run = new HostRun { ProcessId = process.Id, Text = process.StandardOutput.ReadToEnd() };

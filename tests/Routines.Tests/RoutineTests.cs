@@ -165,6 +165,7 @@ public class RoutineTests : IDisposable
 
     [Theory]
     [InlineData("TailFile.exe")]
+    [InlineData("FTPUpload.exe")]
     [InlineData("SearchFileNames.exe")]
     [InlineData("ListProcesses.exe")]
     [InlineData("GetDirectoryTreeXML.exe")]
