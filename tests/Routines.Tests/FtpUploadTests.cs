@@ -6,7 +6,6 @@ using System.IO.Compression;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
-using System.Text;
 using System.Threading;
 using Xunit;
 
@@ -46,7 +45,7 @@ public class FtpServer : IDisposable
     }
 
     // The host stand-in's settings that point the routines at this server, or at a port where none listens.
-    public Dictionary<string, string> Settings(int port)
+    public static Dictionary<string, string> Settings(int port)
     {
         return new Dictionary<string, string>
         {
@@ -80,6 +79,12 @@ public class FtpUploadTests : IClassFixture<FtpServer>, IDisposable
         File.Delete(file);
     }
 
+    // The host stand-in's command, pointed at the FTP server on that port.
+    private static HostRun Routine(int port, string routine, params string[] args)
+    {
+        return HostRun.Run(FtpServer.Settings(port), "CTSHost.exe", new[] { routine }.Concat(args).ToArray());
+    }
+
     private string Uploaded(string name)
     {
         return Path.Combine(server.Root, "uploads", name);
@@ -88,7 +93,7 @@ public class FtpUploadTests : IClassFixture<FtpServer>, IDisposable
     [Fact]
     public void FTPUploadSendsTheFileByteForByte()
     {
-        HostRun run = HostRun.Run(server.Settings(server.Port), "CTSHost.exe", "FTPUpload", file);
+        HostRun run = Routine(server.Port, "FTPUpload", file);
 
         Assert.Equal(0, run.ExitCode);
         Assert.Equal(bytes, File.ReadAllBytes(Uploaded(Path.GetFileName(file))));
@@ -97,7 +102,7 @@ public class FtpUploadTests : IClassFixture<FtpServer>, IDisposable
     [Fact]
     public void ZipAndFTPUploadSendsAZipHoldingTheFile()
     {
-        HostRun run = HostRun.Run(server.Settings(server.Port), "CTSHost.exe", "ZipAndFTPUpload", file);
+        HostRun run = Routine(server.Port, "ZipAndFTPUpload", file);
 
         Assert.Equal(0, run.ExitCode);
         using (ZipArchive zip = ZipFile.OpenRead(Uploaded(Path.GetFileNameWithoutExtension(file) + ".zip")))
@@ -113,15 +118,15 @@ public class FtpUploadTests : IClassFixture<FtpServer>, IDisposable
     [InlineData("ZipAndFTPUpload")]
     public void FailedUploadsAreReported(string routine)
     {
-        HostRun noPath = HostRun.Run(server.Settings(server.Port), "CTSHost.exe", routine);
+        HostRun noPath = Routine(server.Port, routine);
         Assert.Equal(1, noPath.ExitCode);
         Assert.Equal(new[] { "No file path provided" }, noPath.Errors);
 
-        HostRun missingFile = HostRun.Run(server.Settings(server.Port), "CTSHost.exe", routine, file + ".missing");
+        HostRun missingFile = Routine(server.Port, routine, file + ".missing");
         Assert.Equal(1, missingFile.ExitCode);
         Assert.Equal(new[] { "Upload operation failed" }, missingFile.Errors);
 
-        HostRun noServer = HostRun.Run(server.Settings(FtpServer.FreePort()), "CTSHost.exe", routine, file);
+        HostRun noServer = Routine(FtpServer.FreePort(), routine, file);
         Assert.Equal(1, noServer.ExitCode);
         Assert.Equal(new[] { "Upload operation failed" }, noServer.Errors);
     }
