@@ -254,11 +254,10 @@ Module Module1
             poStartInfo.RedirectStandardOutput = True
 
             poProcess = System.Diagnostics.Process.Start(poStartInfo)
-            ' The server is waited on before the next step, so it is unregistered before its exe
-            ' is deleted.
-            poProcess.WaitForExit()
-
             sOutput = poProcess.StandardOutput.ReadToEnd()
+            ' The server is waited on before the next step, so it is unregistered before its exe
+            ' is deleted. Its output is read first, so a full pipe can't hold it from exiting.
+            poProcess.WaitForExit()
 
             bSuccess = True
 
@@ -594,9 +593,9 @@ Module Module1
             End With 'poStartInfo
 
             poProcess = Process.Start(poStartInfo)
-            poProcess.WaitForExit()
 
             sOutput = poProcess.StandardOutput.ReadToEnd()
+            poProcess.WaitForExit()
 
             iStatus = 1
 
@@ -650,9 +649,9 @@ Module Module1
             poStartInfo.RedirectStandardOutput = True
 
             Dim poProcess As Process = System.Diagnostics.Process.Start(poStartInfo)
-            poProcess.WaitForExit()
 
             sOutput = poProcess.StandardOutput.ReadToEnd()
+            poProcess.WaitForExit()
 
             bSuccess = True
 
@@ -704,24 +703,24 @@ Module Module1
             sStep = "Starting new process to delete CTSIPC_CliUsers group via net.exe"
             poStartInfo.Arguments = "localgroup " & Chr(34) & "CTSIPC_CliUsers" & Chr(34) & " /delete"
             Dim poProcess As Process = System.Diagnostics.Process.Start(poStartInfo)
-            poProcess.WaitForExit()
             ' sOutput is overwritten each time, so it ends up holding only the last group's
             ' output.
             sOutput = poProcess.StandardOutput.ReadToEnd()
+            poProcess.WaitForExit()
 
             '#2
             sStep = "Starting new process to delete CTSIPC_Actors group via net.exe"
             poStartInfo.Arguments = "localgroup " & Chr(34) & "CTSIPC_Actors" & Chr(34) & " /delete"
             poProcess = System.Diagnostics.Process.Start(poStartInfo)
-            poProcess.WaitForExit()
             sOutput = poProcess.StandardOutput.ReadToEnd()
+            poProcess.WaitForExit()
 
             '#3
             sStep = "Starting new process to delete CTSIPC_Admins group via net.exe"
             poStartInfo.Arguments = "localgroup " & Chr(34) & "CTSIPC_Admins" & Chr(34) & " /delete"
             poProcess = System.Diagnostics.Process.Start(poStartInfo)
-            poProcess.WaitForExit()
             sOutput = poProcess.StandardOutput.ReadToEnd()
+            poProcess.WaitForExit()
 
             bSuccess = True
 
