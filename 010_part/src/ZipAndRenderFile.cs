@@ -37,8 +37,8 @@ public class ZipAndRenderFile : INeedEngine, IBasicRoutineRun1
                 oCallParamsAccessor.OutputArgs.Add(fileName);
 
                 oCallParamsAccessor.OutputArgs.Add(System.Convert.ToBase64String(bytes));
+                flag = true;
             }
-            flag = true;
         }
         catch (Exception exception)
         {
