@@ -42,7 +42,8 @@ public class TailFile : Microsoft.JScript.INeedEngine, CTSHost.IBasicRoutineRun1
                 oCallParamsAccessor.OutputArgs.Add(oServerContextAccessor.StringToBase64String(ms.ToString())); 
                 __ret__val = true;
             } catch (Exception) {
-                // read failures leave the result false
+                // read failures go on to the handler below, which reports them
+                throw;
             } finally {
                 if (sr != null) {
                     sr.Close(); 
