@@ -38,25 +38,38 @@ public class ListProcesses
 				PerformanceCounter pcProcessCPU, pcProcessRAM=null;
 				PerfCounterStruct pcStruct;
 
+				// Counter instances are named by image name, with "#1", "#2"... for processes that
+				// share one, so each process's instance is the one whose "ID Process" is its id.
+				// Where the category has no such counter (Mono), the id itself names the instance.
+				PerformanceCounterCategory pccProcess = new PerformanceCounterCategory("Process");
+				Hashtable htInstanceByID = new Hashtable();
+				if (pccProcess.CounterExists("ID Process"))
+				{
+					foreach (InstanceData idProcess in pccProcess.ReadCategory()["ID Process"].Values)
+					{
+						if (idProcess.InstanceName != "_Total")
+							htInstanceByID[(int)idProcess.RawValue] = idProcess.InstanceName;
+					}
+				}
+
 				for (int i=0; i < processlist.Length; i++) 
 				{
 					/* zero out the process list for the first reading, report from second reading */
 					try
 					{
 						Process OneProcess = processlist[i];
-						// Counters are bound by process name, so processes sharing a name are read
-						// from the same instance.
-						pcProcessCPU = new PerformanceCounter("Process", "% Processor Time", OneProcess.ProcessName);
+						string sInstance = htInstanceByID.ContainsKey(OneProcess.Id) ? (string)htInstanceByID[OneProcess.Id] : OneProcess.Id.ToString();
+						pcProcessCPU = new PerformanceCounter("Process", "% Processor Time", sInstance);
 						pcProcessCPU.NextValue();
 						
 						// use "Working Set" where "Working Set - Private" is not available
 						try
 						{
-							pcProcessRAM = new PerformanceCounter("Process", "Working Set - Private", OneProcess.ProcessName);
+							pcProcessRAM = new PerformanceCounter("Process", "Working Set - Private", sInstance);
 						}
 						catch(Exception ew)
 						{
-							pcProcessRAM = new PerformanceCounter("Process", "Working Set", OneProcess.ProcessName);
+							pcProcessRAM = new PerformanceCounter("Process", "Working Set", sInstance);
 						}
 						pcProcessRAM.NextValue();
 						pcStruct = new PerfCounterStruct();
@@ -94,6 +107,11 @@ public class ListProcesses
 					}
 					catch(Exception ew3)
 					{
+					}
+					finally
+					{
+						((PerfCounterStruct)alProcTable[i]).CPUCounter.Dispose();
+						((PerfCounterStruct)alProcTable[i]).RAMCounter.Dispose();
 					}
 				}
 				sb.Append("</table></body></html>");

@@ -1,8 +1,11 @@
 using System;
+using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.IO.Compression;
 using System.Linq;
 using System.Text;
+using System.Text.RegularExpressions;
 using System.Xml.Linq;
 using Xunit;
 
@@ -83,6 +86,34 @@ public class RoutineTests : IDisposable
         string html = Decode(run.Outputs[1]);
         Assert.StartsWith("<html><body><table border=1><tr><th>Process ID</th>", html);
         Assert.Contains("<tr><td>" + run.ProcessId + "</td>", html);
+    }
+
+    // The CPU share in the table's row for that process.
+    private static double CpuUsage(string html, int processId)
+    {
+        Match row = Regex.Match(html, "<tr><td>" + processId + "</td><td>[^<]*</td><td>([0-9.]+)%</td>");
+        Assert.True(row.Success, "no row for process " + processId);
+        return double.Parse(row.Groups[1].Value, CultureInfo.InvariantCulture);
+    }
+
+    [Fact]
+    public void ListProcessesReadsEachOfTwoSameNamedProcessesFromItsOwnCounters()
+    {
+        using (Process busy = Process.Start("/usr/bin/python3", "-c \"while True: pass\""))
+        using (Process idle = Process.Start("/usr/bin/python3", "-c \"import time; time.sleep(60)\""))
+        {
+            try
+            {
+                string html = Decode(HostRun.Routine("ListProcesses").Outputs[1]);
+
+                Assert.True(CpuUsage(html, busy.Id) > CpuUsage(html, idle.Id), html);
+            }
+            finally
+            {
+                busy.Kill();
+                idle.Kill();
+            }
+        }
     }
 
     [Fact]
