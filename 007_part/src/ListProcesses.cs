@@ -58,7 +58,7 @@ public class ListProcesses
 					try
 					{
 						Process OneProcess = processlist[i];
-						string sInstance = htInstanceByID.ContainsKey(OneProcess.Id) ? (string)htInstanceByID[OneProcess.Id] : OneProcess.Id.ToString();
+						string sInstance = (string)htInstanceByID[OneProcess.Id] ?? OneProcess.Id.ToString();
 						pcProcessCPU = new PerformanceCounter("Process", "% Processor Time", sInstance);
 						pcProcessCPU.NextValue();
 						
