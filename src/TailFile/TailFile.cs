@@ -8,23 +8,18 @@ using CTSHost;
 [Serializable()]
 public class TailFile : Microsoft.JScript.INeedEngine, CTSHost.IBasicRoutineRun1 {
     [System.NonSerialized()]
-    private Microsoft.JScript.Vsa.VsaEngine @__engine;
-    public TailFile() {
-        InitializeComponent();
-    }
-    private void InitializeComponent() {
-    }
+    private Microsoft.JScript.Vsa.VsaEngine engine;
     public virtual bool RunRoutine(CTSHost.ServerContextAccessor oServerContextAccessor, CTSHost.SessionContextAccessor oSessionContextAccessor, CTSHost.CallParamsAccessor oCallParamsAccessor) {
-        Microsoft.JScript.LateBinding __jscript__late__binding__ = new Microsoft.JScript.LateBinding("Message");
-        CTCommon.LogUtil __log = CTCommon.LogUtil.Instance; 
-        bool __ret__val = false; 
+        Microsoft.JScript.LateBinding message = new Microsoft.JScript.LateBinding("Message");
+        CTCommon.LogUtil log = CTCommon.LogUtil.Instance; 
+        bool ret_val = false; 
         try {
             int buffer_size = 512 * 1024; 
             string file_path = Microsoft.JScript.Convert.ToString(oCallParamsAccessor.InputArgs[0], true); 
             if (!File.Exists(file_path)) {
                 throw Microsoft.JScript.Throw.JScriptThrow("Specified file path does not exist");
             }
-            StringBuilder ms = new StringBuilder(); 
+            StringBuilder tail_text = new StringBuilder(); 
             StreamReader sr = null; 
             try {
                 sr = new StreamReader(file_path); 
@@ -34,16 +29,13 @@ public class TailFile : Microsoft.JScript.INeedEngine, CTSHost.IBasicRoutineRun1
                 }
                 String line = sr.ReadLine(); 
                 while (line != null) {
-                    ms.AppendLine(line); 
+                    tail_text.AppendLine(line); 
                     line = sr.ReadLine(); 
                 }
                 String filename_only = Path.GetFileName(file_path); 
                 oCallParamsAccessor.OutputArgs.Add(filename_only); 
-                oCallParamsAccessor.OutputArgs.Add(oServerContextAccessor.StringToBase64String(ms.ToString())); 
-                __ret__val = true;
-            } catch (Exception) {
-                // read failures go on to the handler below, which reports them
-                throw;
+                oCallParamsAccessor.OutputArgs.Add(oServerContextAccessor.StringToBase64String(tail_text.ToString())); 
+                ret_val = true;
             } finally {
                 if (sr != null) {
                     sr.Close(); 
@@ -51,24 +43,21 @@ public class TailFile : Microsoft.JScript.INeedEngine, CTSHost.IBasicRoutineRun1
                 }
             }
         } catch (Exception ex) {
-            Exception __jscript__ex = ex; 
-            object __errobj__ = Microsoft.JScript.Try.JScriptExceptionValue(__jscript__ex, ((Microsoft.JScript.INeedEngine)(this)).GetEngine()); 
+            object error_value = Microsoft.JScript.Try.JScriptExceptionValue(ex, ((Microsoft.JScript.INeedEngine)(this)).GetEngine()); 
             #pragma warning disable 618 
-            __jscript__late__binding__.obj = Microsoft.JScript.Convert.ToObject(__errobj__, ((Microsoft.JScript.INeedEngine)(this)).GetEngine()); 
-            ((ArrayList)oCallParamsAccessor.OutputErrors).Add(__jscript__late__binding__.GetNonMissingValue()); 
+            message.obj = Microsoft.JScript.Convert.ToObject(error_value, ((Microsoft.JScript.INeedEngine)(this)).GetEngine()); 
+            oCallParamsAccessor.OutputErrors.Add(message.GetNonMissingValue()); 
             #pragma warning restore 618 
-            __log.LogOutput(1, 5, Microsoft.JScript.Convert.ToString(__errobj__, true));
+            log.LogOutput(1, 5, Microsoft.JScript.Convert.ToString(error_value, true));
         }
-        return __ret__val; 
+        return ret_val; 
     }
     Microsoft.JScript.Vsa.VsaEngine Microsoft.JScript.INeedEngine.GetEngine() {
-        if (@__engine == null)
-            @__engine = Microsoft.JScript.Vsa.VsaEngine.CreateEngine();
-        return @__engine;
+        if (engine == null)
+            engine = Microsoft.JScript.Vsa.VsaEngine.CreateEngine();
+        return engine;
     }
     void Microsoft.JScript.INeedEngine.SetEngine(Microsoft.JScript.Vsa.VsaEngine engine) {
-        @__engine = engine;
-    }
-    static TailFile() {
+        this.engine = engine;
     }
 }
