@@ -37,13 +37,10 @@ public class LogInputs : CTSHost.IBasicRoutineRun1
 		}
 		catch (Exception ex)
 		{
-			// Boxed as Object so the exception goes through the same JScript string conversion as
-			// the arguments.
-			Object exObj = ex;
 			// The message goes to the caller's error list before logging, so it is recorded even
 			// if the log call throws.
 			oCallParamsAccessor.OutputErrors.Add(ex.Message);
-			oLog.LogOutput(1, 5, Microsoft.JScript.Convert.ToString(exObj, true));
+			oLog.LogOutput(1, 5, Microsoft.JScript.Convert.ToString(ex, true));
 		}
 		
 		return bStatus;
