@@ -21,7 +21,7 @@ public class FTPUpload : Microsoft.JScript.INeedEngine, IBasicRoutineRun1
     {
         var log = LogUtil.Instance;
         // Starts false so that every failure path, including an exception, returns false.
-        bool bActivity = false;
+        bool bSuccess = false;
         try
         {
             // Only the first argument is read; any extra arguments are ignored.
@@ -42,8 +42,8 @@ public class FTPUpload : Microsoft.JScript.INeedEngine, IBasicRoutineRun1
                 else
                 {
                     // Only a ReturnCode that converts to true counts as success.
-                    bActivity = Convert.ToBoolean(result.ReturnCode);
-                    if(!bActivity)
+                    bSuccess = Convert.ToBoolean(result.ReturnCode);
+                    if(!bSuccess)
                     {
                         oCallParamsAccessor.OutputErrors.Add("Upload operation failed");
                     }
@@ -58,14 +58,14 @@ public class FTPUpload : Microsoft.JScript.INeedEngine, IBasicRoutineRun1
         {
             // The exception is wrapped as a script value so its Message can be read late-bound for
             // the caller, while the full text goes to the log.
-            Object objectValue = Microsoft.JScript.Try.JScriptExceptionValue(ex, (this as Microsoft.JScript.INeedEngine).GetEngine());
+            Object errorValue = Microsoft.JScript.Try.JScriptExceptionValue(ex, (this as Microsoft.JScript.INeedEngine).GetEngine());
             Microsoft.JScript.LateBinding message = new Microsoft.JScript.LateBinding("Message");
-            message.obj = Microsoft.JScript.Convert.ToObject(objectValue, (this as Microsoft.JScript.INeedEngine).GetEngine());
+            message.obj = Microsoft.JScript.Convert.ToObject(errorValue, (this as Microsoft.JScript.INeedEngine).GetEngine());
             oCallParamsAccessor.OutputErrors.Add(message.GetNonMissingValue());
-            log.LogOutput(1, 5, Microsoft.JScript.Convert.ToString(objectValue, true));
+            log.LogOutput(1, 5, Microsoft.JScript.Convert.ToString(errorValue, true));
         }
         
-        return bActivity;
+        return bSuccess;
     }
 
     Microsoft.JScript.Vsa.VsaEngine Microsoft.JScript.INeedEngine.GetEngine()
