@@ -12,12 +12,6 @@ public class SearchFileNames : Microsoft.JScript.INeedEngine, CTSHost.IBasicRout
     [System.NonSerialized()]
     private Microsoft.JScript.Vsa.VsaEngine engine;
     
-    static SearchFileNames() {
-    }
-    
-    private void __Startup() {
-    }
-    
     public virtual bool RunRoutine(CTSHost.ServerContextAccessor oServerContextAccessor, CTSHost.SessionContextAccessor oSessionContextAccessor, CTSHost.CallParamsAccessor oCallParamsAccessor) {
         CTCommon.LogUtil Log = CTCommon.LogUtil.Instance;
         bool runStatus = false;
@@ -27,9 +21,8 @@ public class SearchFileNames : Microsoft.JScript.INeedEngine, CTSHost.IBasicRout
             }
             else {
                 string strDirectory = Microsoft.JScript.Convert.ToString(oCallParamsAccessor.InputArgs[0], true);
-                string strFile = Microsoft.JScript.Convert.ToString(oCallParamsAccessor.InputArgs[1], true);
-                System.Collections.ArrayList arrFiles = new System.Collections.ArrayList();
-                arrFiles = oServerContextAccessor.SearchFileNames(strDirectory, strFile);
+                string strSearchTerm = Microsoft.JScript.Convert.ToString(oCallParamsAccessor.InputArgs[1], true);
+                System.Collections.ArrayList arrFiles = oServerContextAccessor.SearchFileNames(strDirectory, strSearchTerm);
                 System.Xml.XmlDocument xmlDocument = new System.Xml.XmlDocument();
                 xmlDocument.LoadXml("<l />");
                 int i = 0;
@@ -43,15 +36,11 @@ public class SearchFileNames : Microsoft.JScript.INeedEngine, CTSHost.IBasicRout
             }
         }
         catch (System.Exception e) {
-            object x = Microsoft.JScript.Try.JScriptExceptionValue(e, ((Microsoft.JScript.INeedEngine)(this)).GetEngine());
-            oCallParamsAccessor.OutputErrors.Add(new Microsoft.JScript.LateBinding("Message", Microsoft.JScript.Convert.ToObject(x, ((Microsoft.JScript.INeedEngine)(this)).GetEngine())).GetNonMissingValue());
-            Log.LogOutput(1, 5, Microsoft.JScript.Convert.ToString(x, true));
+            object errorValue = Microsoft.JScript.Try.JScriptExceptionValue(e, ((Microsoft.JScript.INeedEngine)(this)).GetEngine());
+            oCallParamsAccessor.OutputErrors.Add(new Microsoft.JScript.LateBinding("Message", Microsoft.JScript.Convert.ToObject(errorValue, ((Microsoft.JScript.INeedEngine)(this)).GetEngine())).GetNonMissingValue());
+            Log.LogOutput(1, 5, Microsoft.JScript.Convert.ToString(errorValue, true));
         }
         return runStatus;
-    }
-    
-    public SearchFileNames() {
-        this.__Startup();
     }
     
     Microsoft.JScript.Vsa.VsaEngine Microsoft.JScript.INeedEngine.GetEngine() {
@@ -69,8 +58,8 @@ public class SearchFileNames : Microsoft.JScript.INeedEngine, CTSHost.IBasicRout
 [System.Runtime.CompilerServices.CompilerGlobalScopeAttribute()]
 public class JScriptImportScope : Microsoft.JScript.GlobalScope {
     
-    public JScriptImportScope(Microsoft.JScript.GlobalScope _parent) : 
-            base(_parent, _parent.engine) {
+    public JScriptImportScope(Microsoft.JScript.GlobalScope parent) : 
+            base(parent, parent.engine) {
     }
     
     public System.Object ImportNamespaces() {
@@ -84,16 +73,16 @@ public class JScriptImportScope : Microsoft.JScript.GlobalScope {
 public class EngineBootstrap {
     
     public static void Main(string[] args) {
-        Microsoft.JScript.GlobalScope _p = Microsoft.JScript.Vsa.VsaEngine.CreateEngineAndGetGlobalScope(true, new string[] {
+        Microsoft.JScript.GlobalScope globalScope = Microsoft.JScript.Vsa.VsaEngine.CreateEngineAndGetGlobalScope(true, new string[] {
                     "CTCommon, Version=2.0.2.0, Culture=neutral, PublicKeyToken=85f024f73da0c814",
                     "CTSHost, Version=2.0.2.0, Culture=neutral, PublicKeyToken=85f024f73da0c814",
                     "CTRClient, Version=2.0.1.0, Culture=neutral, PublicKeyToken=85f024f73da0c814",
                     "System, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089",
                     "System.Xml, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089",
                     "mscorlib, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"});
-        JScriptImportScope _s1 = new JScriptImportScope(_p);
-        _p.engine.PushScriptObject(_s1);
-        _s1.ImportNamespaces();
-        _p.engine.PopScriptObject();
+        JScriptImportScope importScope = new JScriptImportScope(globalScope);
+        globalScope.engine.PushScriptObject(importScope);
+        importScope.ImportNamespaces();
+        globalScope.engine.PopScriptObject();
     }
 }
