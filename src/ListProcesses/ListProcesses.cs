@@ -151,17 +151,17 @@ public class ListProcesses
     
     public class ProcessListLauncher {
         public static void Main(String[] appArgs) {
-            Microsoft.JScript.GlobalScope t3 = (Microsoft.JScript.GlobalScope)(Microsoft.JScript.Vsa.VsaEngine.
+            Microsoft.JScript.GlobalScope globalScope = Microsoft.JScript.Vsa.VsaEngine.
                 CreateEngineAndGetGlobalScope(true, new System.String[] {
                     "CTCommon, Version=2.0.2.0, Culture=neutral, PublicKeyToken=85f024f73da0c814", 
                     "CTSHost, Version=2.0.2.0, Culture=neutral, PublicKeyToken=85f024f73da0c814", 
                     "CTRClient, Version=2.0.1.0, Culture=neutral, PublicKeyToken=85f024f73da0c814", 
                     "System, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089", 
-                    "mscorlib, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"}));
-            NamespaceImportScope thisObject = new NamespaceImportScope(t3);
+                    "mscorlib, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"});
+            NamespaceImportScope importScope = new NamespaceImportScope(globalScope);
             // The import scope is pushed only for the imports and popped afterwards.
-            t3.engine.PushScriptObject(thisObject);
-            thisObject.ImportSystemNamespaces();
-            t3.engine.PopScriptObject();
+            globalScope.engine.PushScriptObject(importScope);
+            importScope.ImportSystemNamespaces();
+            globalScope.engine.PopScriptObject();
         }
     }
