@@ -21,12 +21,8 @@ public class GetDirectoryTreeXML : Microsoft.JScript.INeedEngine, CTSHost.IBasic
     [System.NonSerialized()]
     private Microsoft.JScript.Vsa.VsaEngine vsaEngine;
     
-    private void InitializeFields() {
-    }
-    
     public virtual bool RunRoutine(CTSHost.ServerContextAccessor oServerContextAccessor, CTSHost.SessionContextAccessor oSessionContextAccessor, CTSHost.CallParamsAccessor oCallParamsAccessor) {
-        bool retVal = true;
-        CTCommon.LogUtil loggingLog = CTCommon.LogUtil.Instance;
+        CTCommon.LogUtil log = CTCommon.LogUtil.Instance;
         bool bRet = false;
         try {
             if ((oCallParamsAccessor.InputArgs.Count == 0)) {
@@ -46,40 +42,38 @@ public class GetDirectoryTreeXML : Microsoft.JScript.INeedEngine, CTSHost.IBasic
                 else {
                     bResponseNeeded = false;
                 }
-                CTCommon.BasicRetStruct _krtnData;
-                _krtnData = (CTCommon.BasicRetStruct)System.Convert.ChangeType(oServerContextAccessor.GetDirectoryTreeXML(strDirName, bResponseNeeded), typeof(CTCommon.BasicRetStruct));
+                CTCommon.BasicRetStruct treeResult;
+                treeResult = (CTCommon.BasicRetStruct)oServerContextAccessor.GetDirectoryTreeXML(strDirName, bResponseNeeded);
                 // A DBNull result from the host is treated as a failed call; outputs stay empty
                 // and bRet stays false.
-                if ((Microsoft.JScript.Equality.JScriptEquals(_krtnData, System.DBNull.Value) == true)) {
+                if ((Microsoft.JScript.Equality.JScriptEquals(treeResult, System.DBNull.Value) == true)) {
                     oCallParamsAccessor.OutputErrors.Add("Directory list operation failed");
                 }
                 else {
-                    bRet = System.Convert.ToBoolean(_krtnData.ReturnCode);
+                    bRet = System.Convert.ToBoolean(treeResult.ReturnCode);
                     oCallParamsAccessor.OutputArgs.Add(bRet);
-                    // retVal is never changed from true, so this is the success branch: output
-                    // becomes [true, xml text]. On failure output is [false] and the host's error
-                    // text goes to OutputErrors.
-                    if ((bRet == retVal)) {
-                        oCallParamsAccessor.OutputArgs.Add(System.Convert.ToString(_krtnData.ReturnValue));
+                    // On success the output is [true, xml text]. On failure it is [false] and the
+                    // host's error text goes to OutputErrors.
+                    if (bRet) {
+                        oCallParamsAccessor.OutputArgs.Add(System.Convert.ToString(treeResult.ReturnValue));
                     }
                     else {
-                        oCallParamsAccessor.OutputErrors.Add(System.Convert.ToString(_krtnData.Errors));
+                        oCallParamsAccessor.OutputErrors.Add(System.Convert.ToString(treeResult.Errors));
                     }
                 }
             }
         }
-        catch (System.Exception _JSexception) {
-            object _JScriptException;
+        catch (System.Exception ex) {
+            object errorValue;
             // Wraps the .NET exception as a JScript error value so its Message can be read through
             // late binding; the full text is logged, only the message goes back to the caller.
-            _JScriptException = Microsoft.JScript.Try.JScriptExceptionValue(((object)(_JSexception)), ((Microsoft.JScript.INeedEngine)(this)).GetEngine());
+            errorValue = Microsoft.JScript.Try.JScriptExceptionValue(ex, ((Microsoft.JScript.INeedEngine)(this)).GetEngine());
             Microsoft.JScript.LateBinding messageBinding = new Microsoft.JScript.LateBinding("Message");
-            messageBinding.obj = Microsoft.JScript.Convert.ToObject(_JScriptException, ((Microsoft.JScript.INeedEngine)(this)).GetEngine());
+            messageBinding.obj = Microsoft.JScript.Convert.ToObject(errorValue, ((Microsoft.JScript.INeedEngine)(this)).GetEngine());
             oCallParamsAccessor.OutputErrors.Add(messageBinding.GetNonMissingValue());
-            loggingLog.LogOutput(CTCommon.LogUtil.LogSourceApp.kvFramework, CTCommon.LogUtil.LogLevel.kvErrorMsg, Microsoft.JScript.Convert.ToString(_JScriptException, true));
+            log.LogOutput(CTCommon.LogUtil.LogSourceApp.kvFramework, CTCommon.LogUtil.LogLevel.kvErrorMsg, Microsoft.JScript.Convert.ToString(errorValue, true));
         }
-        // The routine returns the host's success flag, not retVal, so any early error path returns
-        // false.
+        // The routine returns the host's success flag, so any early error path returns false.
         return bRet;
     }
     
@@ -97,13 +91,6 @@ public class GetDirectoryTreeXML : Microsoft.JScript.INeedEngine, CTSHost.IBasic
     void Microsoft.JScript.INeedEngine.SetEngine(Microsoft.JScript.Vsa.VsaEngine engine) {
         this.vsaEngine = engine;
     }
-    
-    static GetDirectoryTreeXML() {
-    }
-    
-    public GetDirectoryTreeXML() {
-        this.InitializeFields();
-    }
 }
 public class Program {
     
@@ -120,8 +107,5 @@ public class Program {
         globalScope.engine.PushScriptObject(importScope);
         importScope.ImportSystemNamespaces();
         globalScope.engine.PopScriptObject();
-    }
-    
-    public Program() {
     }
 }
