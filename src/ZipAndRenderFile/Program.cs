@@ -21,15 +21,14 @@ public class SystemImportScope : Microsoft.JScript.GlobalScope
 
 public class Program
 {
-    // Methods
     public static void Main(string[] argv)
     {
-        Microsoft.JScript.GlobalScope obj2 = VsaEngine.CreateEngineAndGetGlobalScope(true, new string[] { 
+        Microsoft.JScript.GlobalScope globalScope = VsaEngine.CreateEngineAndGetGlobalScope(true, new string[] { 
             "CTCommon, Version=2.0.2.0, Culture=neutral, PublicKeyToken=85f024f73da0c814", "CTSHost, Version=2.0.2.0, Culture=neutral, PublicKeyToken=85f024f73da0c814", "CTRClient, Version=2.0.1.0, Culture=neutral, PublicKeyToken=85f024f73da0c814", "System, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089", "mscorlib, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"
          });
-        SystemImportScope globalScope = new SystemImportScope(obj2);
-        obj2.engine.PushScriptObject(globalScope);
-        globalScope.ImportSystemNamespaces();
-        obj2.engine.PopScriptObject();
+        SystemImportScope importScope = new SystemImportScope(globalScope);
+        globalScope.engine.PushScriptObject(importScope);
+        importScope.ImportSystemNamespaces();
+        globalScope.engine.PopScriptObject();
     }
 }

@@ -9,25 +9,22 @@ using Microsoft.JScript.Vsa;
 [Serializable]
 public class ZipAndRenderFile : INeedEngine, IBasicRoutineRun1
 {
-    // Methods
-
-
     public virtual bool RunRoutine(ServerContextAccessor oServerContextAccessor, SessionContextAccessor oSessionContextAccessor, CallParamsAccessor oCallParamsAccessor)
     {
         LogUtil logUtil = LogUtil.Instance;
-        bool flag = false;
+        bool succeeded = false;
         try
         {
-            string dspath = Microsoft.JScript.Convert.ToString(oCallParamsAccessor.InputArgs[0], true);
-            string fileName = Path.GetFileName(dspath);
-            int num = fileName.LastIndexOf(".");
-            if (num > -1)
+            string filePath = Microsoft.JScript.Convert.ToString(oCallParamsAccessor.InputArgs[0], true);
+            string fileName = Path.GetFileName(filePath);
+            int dot = fileName.LastIndexOf(".");
+            if (dot > -1)
             {
-                fileName = fileName.Substring(0, num);
+                fileName = fileName.Substring(0, dot);
             }
             fileName = fileName + ".zip";
             
-            byte[] bytes = oServerContextAccessor.GetCompressedFileBytes(dspath);
+            byte[] bytes = oServerContextAccessor.GetCompressedFileBytes(filePath);
             if (Equality.JScriptEquals(bytes, System.DBNull.Value))
             {
                 oCallParamsAccessor.OutputErrors.Add("Compress file bytes operation failed");
@@ -37,47 +34,32 @@ public class ZipAndRenderFile : INeedEngine, IBasicRoutineRun1
                 oCallParamsAccessor.OutputArgs.Add(fileName);
 
                 oCallParamsAccessor.OutputArgs.Add(System.Convert.ToBase64String(bytes));
-                flag = true;
+                succeeded = true;
             }
         }
         catch (Exception exception)
         {
-            object obj = Try.JScriptExceptionValue(exception, ((INeedEngine)this).GetEngine());
-            oCallParamsAccessor.OutputErrors.Add(new LateBinding("Message") { obj = Microsoft.JScript.Convert.ToObject(obj, ((INeedEngine)this).GetEngine()) }.GetNonMissingValue());
-            logUtil.LogOutput(1, 5, Microsoft.JScript.Convert.ToString(obj, true));
+            object errorValue = Try.JScriptExceptionValue(exception, ((INeedEngine)this).GetEngine());
+            oCallParamsAccessor.OutputErrors.Add(new LateBinding("Message") { obj = Microsoft.JScript.Convert.ToObject(errorValue, ((INeedEngine)this).GetEngine()) }.GetNonMissingValue());
+            logUtil.LogOutput(1, 5, Microsoft.JScript.Convert.ToString(errorValue, true));
         }
-        return flag;
+        return succeeded;
     }
 
-    // Fields
     [NonSerialized]
-    private VsaEngine ___engine;
-
-    // Methods
-    static ZipAndRenderFile()
-    {
-    }
-
-    public ZipAndRenderFile()
-    {
-        InitializeGlobalObject();
-    }
-
-    private void InitializeGlobalObject()
-    {
-    }
+    private VsaEngine engine;
 
     VsaEngine INeedEngine.GetEngine()
     {
-        if (___engine == null)
+        if (engine == null)
         {
-            ___engine = VsaEngine.CreateEngine();
+            engine = VsaEngine.CreateEngine();
         }
-        return ___engine;
+        return engine;
     }
 
     void INeedEngine.SetEngine(VsaEngine engine)
     {
-        ___engine = engine;
+        this.engine = engine;
     }
 }
