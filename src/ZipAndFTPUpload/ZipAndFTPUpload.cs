@@ -7,7 +7,7 @@ public class ZipAndFTPUpload : CTSHost.IBasicRoutineRun1
 		CTSHost.SessionContextAccessor oSessionContextAccessor,
 		CTSHost.CallParamsAccessor oCallParamsAccessor)
 	{
-		CTCommon.LogUtil m_oLogUtil = CTCommon.LogUtil.Instance;
+		CTCommon.LogUtil oLogUtil = CTCommon.LogUtil.Instance;
 		bool blnRoutineExcRetVal = false;
 
 		try
@@ -28,9 +28,9 @@ public class ZipAndFTPUpload : CTSHost.IBasicRoutineRun1
 				}
 				strFileName = strFileName + ".zip";
 
-				CTCommon.FTPClient m_FTPClient = oServerContextAccessor.GetFTPClient() as CTCommon.FTPClient;
+				CTCommon.FTPClient oFTPClient = oServerContextAccessor.GetFTPClient() as CTCommon.FTPClient;
 
-				CTCommon.BasicRetStruct basicRetStruct = m_FTPClient.CompressAndUploadFile(strFilePath,Convert.ToString(m_FTPClient.FTPUploadsDir),strFileName) as CTCommon.BasicRetStruct;
+				CTCommon.BasicRetStruct basicRetStruct = oFTPClient.CompressAndUploadFile(strFilePath,Convert.ToString(oFTPClient.FTPUploadsDir),strFileName) as CTCommon.BasicRetStruct;
 				if (basicRetStruct == null)
 				{
 					oCallParamsAccessor.OutputErrors.Add("Upload operation failed");
@@ -49,7 +49,7 @@ public class ZipAndFTPUpload : CTSHost.IBasicRoutineRun1
 		catch ( Exception exc )
 		{
 			oCallParamsAccessor.OutputErrors.Add(exc.Message);
-			m_oLogUtil.LogOutput(1,5,Convert.ToString(exc));
+			oLogUtil.LogOutput(1,5,Convert.ToString(exc));
 		}
 		return blnRoutineExcRetVal;
 	}
