@@ -11,9 +11,9 @@ public class Launcher {
             "System, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089",
             "mscorlib, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"
         });
-        ScriptImports staticGlobalScope = new ScriptImports(gs);
-        gs.engine.PushScriptObject(staticGlobalScope);
-        staticGlobalScope.ImportRuntimeNamespaces ();
+        ScriptImports importScope = new ScriptImports(gs);
+        gs.engine.PushScriptObject(importScope);
+        importScope.ImportRuntimeNamespaces ();
         gs.engine.PopScriptObject();
     }
 }
