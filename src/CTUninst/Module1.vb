@@ -155,8 +155,8 @@ Module Module1
 
         sStep = "Attempting to identify root directory"
         ' This runs after the COM, task, key and group steps and before any file is deleted. The
-        ' COM servers at 103 and 107 live in bin and must still exist to run /unregserver.
-        ' CTGlobal.config, read at 161, also lives in bin.
+        ' COM servers that UnRegisterCOMObj runs live in bin and must still exist to run
+        ' /unregserver. CTGlobal.config, which GetGlobalConfigSetting reads, also lives in bin.
         GetRootDir(sRootDir, sOutput)
 
         sStep = "Attempting to remove custom files"
@@ -617,24 +617,24 @@ Module Module1
             sOutput = String.Empty
 
             'have to find the the .NET home dir to find the exe to delete the key container
-            Dim sDotNetRoorDir As String
+            Dim sDotNetRootDir As String
             Dim sTempErrors As String = String.Empty
 
             sStep = "Getting home directory for .NET Framework"
             ' This is the folder of the CLR running this process, so aspnet_regiis comes from that
             ' same framework folder.
-            sDotNetRoorDir = System.Runtime.InteropServices.RuntimeEnvironment.GetRuntimeDirectory
+            sDotNetRootDir = System.Runtime.InteropServices.RuntimeEnvironment.GetRuntimeDirectory
 
-            If sDotNetRoorDir Is Nothing Then
-                sDotNetRoorDir = String.Empty
+            If sDotNetRootDir Is Nothing Then
+                sDotNetRootDir = String.Empty
             End If
 
-            If sDotNetRoorDir.Length = 0 Then
+            If sDotNetRootDir.Length = 0 Then
                 Throw New Exception("Unable to determine home directory for .NET Framework: " & sTempErrors)
             End If
 
-            If Not sDotNetRoorDir.EndsWith(System.IO.Path.DirectorySeparatorChar) Then
-                sDotNetRoorDir &= System.IO.Path.DirectorySeparatorChar
+            If Not sDotNetRootDir.EndsWith(System.IO.Path.DirectorySeparatorChar) Then
+                sDotNetRootDir &= System.IO.Path.DirectorySeparatorChar
             End If
 
             sStep = "Starting new process to create key container via aspnet_regiis"
@@ -642,7 +642,7 @@ Module Module1
             Dim poStartInfo As New ProcessStartInfo()
             poStartInfo.CreateNoWindow = True
             poStartInfo.UseShellExecute = False
-            poStartInfo.FileName = sDotNetRoorDir & "aspnet_regiis.exe"
+            poStartInfo.FileName = sDotNetRootDir & "aspnet_regiis.exe"
             ' -pz deletes the named RSA key container. The name must match the one the product
             ' created.
             poStartInfo.Arguments = "-pz " & Chr(34) & "CTSIPCKeyContainer1" & Chr(34)
@@ -845,7 +845,7 @@ Module Module1
 
             ' If the common application data folder can't be resolved, ProgramData is assumed on
             ' the same drive as the product. For example, "D:\Apps\CT" gives "D:\ProgramData\",
-            ' and the folder name at 803 is added after it.
+            ' and the product's data folder name is added after it below.
             If sCommonDataDir.Length = 0 Then
 
                 sBaseDriveDir = System.IO.Path.GetPathRoot(sRootDir)
