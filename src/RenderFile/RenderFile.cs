@@ -31,10 +31,10 @@ public class RenderFile : Microsoft.JScript.INeedEngine, IBasicRoutineRun1
         catch (Exception e)
         {
             Microsoft.JScript.Vsa.VsaEngine oScriptEngine = ((Microsoft.JScript.INeedEngine)this).GetEngine();
-            object o = Microsoft.JScript.Try.JScriptExceptionValue(e, oScriptEngine);
-            oMessage.obj = Microsoft.JScript.Convert.ToObject(o, oScriptEngine);
+            object oErrorValue = Microsoft.JScript.Try.JScriptExceptionValue(e, oScriptEngine);
+            oMessage.obj = Microsoft.JScript.Convert.ToObject(oErrorValue, oScriptEngine);
             oCallParamsAccessor.OutputErrors.Add(oMessage.GetNonMissingValue());
-            oLogUtil.LogOutput(1, 5, Microsoft.JScript.Convert.ToString(o, true));
+            oLogUtil.LogOutput(1, 5, Microsoft.JScript.Convert.ToString(oErrorValue, true));
         }
 
         return bRetVal;
